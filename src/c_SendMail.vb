@@ -36,7 +36,7 @@ Public Class c_SendMail
                 mblnSslErr = True
                 Return False
             Case sslPolicyErrors.RemoteCertificateNameMismatch
-                Dim strCertificate As String = GetSetting("CYMENEX_MAILPRO", "Account", "Certificate", "")
+                Dim strCertificate As String = GetSetting(gstrId_History, "Account", "Certificate", "")
                 Dim blnRet As Boolean = False
                 Dim strIssure As String = certificate.Issuer.Replace("|", "")
                 Dim strCertHash As String = certificate.GetCertHashString()
@@ -56,7 +56,7 @@ Public Class c_SendMail
                     If MessageBox.Show("証明書が不一致です。" & vbCrLf & _
                             "この証明書を受け入れますか？" & vbCrLf & vbCrLf & _
                             strIssure.Replace(", ", vbCrLf), My.Application.Info.Title, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly) = System.Windows.Forms.DialogResult.OK Then
-                        SaveSetting("CYMENEX_MAILPRO", "Account", "Certificate", IIf(strCertificate = "", "", strCertificate + "|") & strCertHash)
+                        SaveSetting(gstrId_History, "Account", "Certificate", IIf(strCertificate = "", "", strCertificate + "|") & strCertHash)
                         mblnSslErr = False
                         Return True
                     Else
