@@ -63,10 +63,10 @@ Public Class DovecotFixture : Implements IDisposable
     End Sub
 
     Private Function StartServer(ByVal strName As String, ByVal strMechanisms As String) As Server
-        Dim d As String = Path.Combine(strDir, strName)
-        Dim objServer As New Server With {.strConf = d & ".conf", .strLog = d & ".log", .intPort = FreePort(), .intSslPort = FreePort()}
+        Dim strBase As String = Path.Combine(strDir, strName)
+        Dim objServer As New Server With {.strConf = strBase & ".conf", .strLog = strBase & ".log", .intPort = FreePort(), .intSslPort = FreePort()}
         File.WriteAllText(objServer.strConf, String.Join(vbLf,
-            "base_dir = " & d & "/run", "state_dir = " & d & "/state", "log_path = " & objServer.strLog,
+            "base_dir = " & strBase & "/run", "state_dir = " & strBase & "/state", "log_path = " & objServer.strLog,
             "protocols = pop3", "listen = 127.0.0.1", "ssl = yes",
             "ssl_cert = <" & strDir & "/server.pem", "ssl_key = <" & strDir & "/server.key",
             "disable_plaintext_auth = no", "auth_mechanisms = " & strMechanisms, "auth_failure_delay = 0",
