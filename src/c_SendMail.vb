@@ -129,7 +129,7 @@ Public Class c_SendMail
     Private Function GetBase64Encode(ByVal strString As String, ByVal enmEncodeing As System.Text.Encoding) As String
         If strString = "" Then _
             Return ""
-        If strString.Length = System.Text.Encoding.GetEncoding(932).GetByteCount(strString) Then _
+        If strString.Length = System.Text.Encoding.UTF8.GetByteCount(strString) Then _
             Return strString
         Dim strSub As String = System.Convert.ToBase64String( _
                 enmEncodeing.GetBytes(strString))

@@ -32,6 +32,14 @@ Public Class PlainJobsTests
         Assert.True(Check2byteContainsInString("abc漢字"))
     End Sub
 
+    <Fact>
+    Public Sub GetBase64Encode_EncodesHalfWidthKatakana()
+        Dim objMethod As MethodInfo = GetType(c_SendMail).GetMethod("GetBase64Encode", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.Equal("abc", objMethod.Invoke(New c_SendMail, New Object() {"abc", Text.Encoding.UTF8}))
+        ' ｱｲｳ = EF BD B1 EF BD B2 EF BD B3 in UTF-8
+        Assert.Equal("=?utf-8?B?772x772y772z?=", objMethod.Invoke(New c_SendMail, New Object() {"ｱｲｳ", Text.Encoding.UTF8}))
+    End Sub
+
     Private WithEvents mobjEvents As c_SystemEvents
     Private mlstStatus As New List(Of c_SystemEvents.e_PowerStatusChange)
     Private mblnCancel As Boolean
