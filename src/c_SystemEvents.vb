@@ -2,17 +2,6 @@ Imports System.Text
 Imports System.Security.Cryptography
 Imports System.Runtime.InteropServices
 
-Module F_Check2byteCaracter
-
-    Public Function Check2byteContainsInString(ByVal strString As String) As Boolean
-        Dim enmEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(932)
-        If strString.Length <> enmEncoding.GetByteCount(strString) Then
-            Return True
-        End If
-    End Function
-
-End Module
-
 <ComVisible(False)> _
 Public Class c_SystemEvents : Implements IDisposable
     Public Event ChangeStatus(ByVal enmChangeStatus As e_PowerStatusChange, ByRef blnCancelByLogoffOrShutdown As Boolean)
