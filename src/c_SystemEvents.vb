@@ -37,7 +37,7 @@ Public Class c_SystemEvents : Implements IDisposable
     End Sub
 
     'IDisposable
-    Protected Overridable Shadows Sub Dispose(ByVal disposing As Boolean)
+    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.mblnDisposedValue Then
             Me.mblnDisposedValue = True
             If disposing Then
@@ -47,7 +47,7 @@ Public Class c_SystemEvents : Implements IDisposable
         End If
     End Sub
 
-    Friend Shadows Sub Dispose()
+    Friend Sub Dispose()
         Me.Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
