@@ -80,7 +80,7 @@ Public Class c_SendMail
                 objCpo = objCbs.FindControl(Type.Missing, 31224, Type.Missing, Type.Missing)
                 If Not objCpo Is Nothing Then
                     For Each objCbc In objCpo.Controls
-                        Dim intYPosition As Integer = objCbc.Caption.IndexOf(" ".ToCharArray)
+                        Dim intYPosition As Integer = objCbc.Caption.IndexOf(" ")
                         Dim strControllAccountName As String = ""
                         If intYPosition <> -1 Then
                             strControllAccountName = objCbc.Caption.Substring(intYPosition + 1)
