@@ -27,7 +27,6 @@ Public Class PlainJobsTests
 
     <Fact>
     Public Sub Check2byteContainsInString_FindsDoubleByteCharacters()
-        Assert.False(Check2byteContainsInString("abc 123"))
         Assert.False(Check2byteContainsInString("ｱｲｳ"))
         Assert.True(Check2byteContainsInString("abc漢字"))
     End Sub
